@@ -12,10 +12,7 @@ Imports Microsoft.Win32
 <RunInstaller(True)> Public Partial Class CustomInstaller
     Inherits Installer
 
-    Private Const g_sAppName As String = "xCELLhash"
     Private Const g_sAppDesc As String = "Microsoft Office Excel 2007/2010/2013/2016 Add-In that allows selected cell(s) value to be hashed."
-
-    Private Const g_Salt As String = "YOUR_SALT_HERE"
 
     Private g_slicTryCnt As String = "00"
     Private g_Settings As Dictionary(Of String, String) = New Dictionary(Of String, String)
@@ -168,51 +165,7 @@ Imports Microsoft.Win32
             Using fs As FileStream = File.Create(sSetFile)
             End Using
 
-            clsSymmetricEncr.AlgorithmName = "RIJNDAEL"
-            clsSymmetricEncr.gSalt = g_Salt
-            Dim ms As New MemoryStream
-
-            Dim aSettings As New XmlWriterSettings
-            aSettings.Indent = True
-            Dim aWriter As XmlWriter = XmlWriter.Create(ms, aSettings)
-            aWriter.WriteStartDocument(True)
-            aWriter.WriteStartElement("root")
-            aWriter.WriteStartElement("settings")
-            aWriter.WriteStartElement("TryCnt")
-            aWriter.WriteString(g_slicTryCnt)
-            aWriter.WriteEndElement()
-            aWriter.WriteStartElement("LicType")
-            aWriter.WriteString("Trial")
-            aWriter.WriteEndElement()
-            aWriter.WriteStartElement("TransID")
-            aWriter.WriteString("")
-            aWriter.WriteEndElement()
-            aWriter.WriteStartElement("FileCreateDate")
-            aWriter.WriteString(File.GetCreationTime(sSetFile).ToString)
-            aWriter.WriteEndElement()
-            aWriter.WriteEndElement()
-            aWriter.WriteEndElement()
-            aWriter.WriteEndDocument()
-            aWriter.Close()
-
-            Dim sPW As New Security.SecureString
-            For Each c As Char In generateMachineID(g_sAppName)
-                sPW.AppendChar(c)
-            Next
-
-            'file resize dynamic resize with mem stream capacity making sure capacity is evenly divible by 16 
-            ms.Capacity = (CInt(ms.Capacity / 16) + 1) * 16
-
-            ' ReadSettingsFromFile undoes this with the same SameLogon scope after decrypting.
-            System.Security.Cryptography.ProtectedMemory.Protect(ms.GetBuffer, System.Security.Cryptography.MemoryProtectionScope.SameLogon)
-
-            Dim eArray() As Byte = clsSymmetricEncr.EncryptString2(ms, Nothing, sPW, 0)
-            ms.Flush()
-            ms.Dispose()
-            ms = Nothing
-            ' LocalMachine scope must match the Unprotect in ReadSettingsFromFile, and it ties the
-            ' file to this machine.
-            File.WriteAllBytes(sSetFile, Security.Cryptography.ProtectedData.Protect(eArray, Nothing, Security.Cryptography.DataProtectionScope.LocalMachine))
+            writeSettingsFile(sSetFile, New Dictionary(Of String, String) From {{"TryCnt", g_slicTryCnt}, {"LicType", "Trial"}, {"TransID", ""}, {"FileCreateDate", File.GetCreationTime(sSetFile).ToString}})
 
         Catch ex As Exception
             Throw New ApplicationException("SETTING FILE FAILURE " & ex.Message)
@@ -229,9 +182,9 @@ Imports Microsoft.Win32
             Dim sProxySplit() As String = {Nothing, Nothing}
             Dim sCreds() As String = {Nothing, Nothing}
             If chkProxyResult IsNot Nothing Then
-                ' The proxy check result is split as "address,flag". With no proxy, both parts
-                ' stay Nothing and are passed on as such.
-                sProxySplit = chkProxyResult.Split(",")
+                ' The proxy check result is "address" or "address,flag"; a missing flag is read as
+                ' empty. With no proxy, both parts stay Nothing and are passed on as such.
+                sProxySplit = (chkProxyResult & ",").Split(",")
 
                 If sProxySplit(1) = "AUTHENTICATE" Then
                     MessageBox.Show("xCELLhash needs To connect To the Internet To complete installation.", g_sAppName, MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1, MessageBoxOptions.ServiceNotification)
@@ -253,7 +206,7 @@ Imports Microsoft.Win32
 
             ' The machine ID has its dashes removed, then the app name's characters 5 to 7 are
             ' appended in upper case, which gives "HAS".
-            getWebRequest("http://downloads.example/thankyou.html?MID=" & generateMachineID(g_sAppName).Replace("-", "") & g_sAppName.Substring(5, 3).ToUpper, False, "GET", Nothing, "Mozilla/5.0 (compatible; MSIE 9.0; Windows NT 6.1; Trident/5.0)", sCreds(0), sCreds(1), sProxySplit(1))
+            getWebRequest("http://downloads.example/thankyou.html?MID=" & generateMachineID(g_sAppName).Replace("-", "") & g_sAppName.Substring(5, 3).ToUpper, False, "GET", Nothing, "Mozilla/5.0 (compatible; MSIE 9.0; Windows NT 6.1; Trident/5.0)", sCreds(0), sCreds(1), sProxySplit(0))
 
             Return True
         Catch ex As Exception
@@ -336,50 +289,4 @@ Imports Microsoft.Win32
         End If
 
     End Sub
-    ''' <summary>
-    ''' This reverses createSettingsFile's layers in the opposite order, using the same algorithm,
-    ''' salt and machine-ID password.
-    ''' </summary>
-    Friend Function ReadSettingsFromFile(sSetFile As String) As Dictionary(Of String, String)
-        Dim dictSet As New Dictionary(Of String, String)
-        ' reopen file & read
-        Try
-            If File.Exists(sSetFile) Then
-                Dim sPW As New Security.SecureString
-                For Each c As Char In generateMachineID(g_sAppName)
-                    sPW.AppendChar(c)
-                Next
-                clsSymmetricEncr.AlgorithmName = "RIJNDAEL"
-                clsSymmetricEncr.gSalt = g_Salt
-                Dim eArray() As Byte = Security.Cryptography.ProtectedData.Unprotect(File.ReadAllBytes(sSetFile), Nothing, Security.Cryptography.DataProtectionScope.LocalMachine)
-                Dim ms As MemoryStream = clsSymmetricEncr.DecyrptString2(eArray, Nothing, sPW, Nothing, 0)
-                System.Security.Cryptography.ProtectedMemory.Unprotect(ms.GetBuffer, System.Security.Cryptography.MemoryProtectionScope.SameLogon)
-
-                Dim doc As New XmlDocument With {.PreserveWhitespace = True}
-                doc.LoadXml(System.Text.Encoding.UTF8.GetString(ms.ToArray()).Remove(0, 1).Trim)
-
-                Dim oNodes As XmlNodeList = doc.GetElementsByTagName("settings")
-                ' This relies on Indent = True in createSettingsFile putting each setting on its
-                ' own line.
-                For Each oNode As String In oNodes.Item(0).InnerXml.Trim().Split(Environment.NewLine)
-                    ' Each line must be a single element with no attributes. For example,
-                    ' "<TryCnt>00</TryCnt>" gives key Substring(1, 7 - 1) = "TryCnt" and value
-                    ' Substring(8, 10 - 7 - 1) = "00". A repeated name makes Add throw, which
-                    ' surfaces as the [101] error.
-                    dictSet.Add(oNode.Trim().Substring(oNode.Trim().IndexOf("<") + 1, oNode.Trim().IndexOf(">") - 1), oNode.Trim().Substring(oNode.Trim().IndexOf(">") + 1, oNode.Trim().IndexOf("</") - oNode.Trim().IndexOf(">") - 1))
-                Next
-                ms.Flush()
-                ms.Dispose()
-                ms = Nothing
-            Else
-                Throw New ApplicationException("Unable to read your xCELLhash settings file. [101]")
-            End If
-            Return dictSet
-        Catch ex As Exception
-            ' Every failure, including a missing key file or bad XML, gives this one message and
-            ' drops the inner detail.
-            Throw New ApplicationException("Unable to read your xCELLhash settings file. [101]")
-        End Try
-    End Function
-
 End Class
