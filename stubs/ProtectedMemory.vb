@@ -21,7 +21,6 @@ Namespace Global.System.Security.Cryptography
             If data Is Nothing Then Throw New ArgumentNullException(NameOf(data))
             If data.Length Mod 16 <> 0 Then Throw New CryptographicException("The length of the data must be a multiple of 16 bytes.")
             Dim owner As String = scope.ToString() & "|" & Environment.UserDomainName & "\" & Environment.UserName
-            If scope = MemoryProtectionScope.SameProcess Then owner &= "|" & Process.GetCurrentProcess().Id
             Using aes As Aes = Aes.Create()
                 aes.Mode = CipherMode.ECB
                 aes.Padding = PaddingMode.None

@@ -4,7 +4,6 @@
 
 Namespace Extensibility
     Public Enum ext_ConnectMode
-        ext_cm_AfterStartup
         ext_cm_Startup
     End Enum
 
