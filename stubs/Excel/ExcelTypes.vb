@@ -136,17 +136,22 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Property Value(row As Integer, column As Integer) As Object
             Get
                 Dim v As Object = Nothing
-                values.TryGetValue(CLng(row - 1) * ColumnCount + column - 1, v)
+                values.TryGetValue(KeyOf(row, column), v)
                 Return v
             End Get
             Set(v As Object)
                 If v Is Nothing OrElse v.ToString() = String.Empty Then
-                    values.Remove(CLng(row - 1) * ColumnCount + column - 1)
+                    values.Remove(KeyOf(row, column))
                 Else
-                    values(CLng(row - 1) * ColumnCount + column - 1) = v
+                    values(KeyOf(row, column)) = v
                 End If
             End Set
         End Property
+
+        ''' <summary>A cell's key in values; UsedRange turns keys back into rows and columns.</summary>
+        Private Shared Function KeyOf(row As Integer, column As Integer) As Long
+            Return CLng(row - 1) * ColumnCount + column - 1
+        End Function
     End Class
 
     ''' <summary>
