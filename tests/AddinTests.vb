@@ -39,9 +39,19 @@ Public Class AddinTests
             Assert.Equal(1, dialogs.Seen.Count)
             Assert.True(dialogs.Saw("restart Microsoft Office Excel"))
         End Using
+        ' Mono drops every handle of a key when the add-in closes its own, so it is opened again.
+        options = Registry.CurrentUser.OpenSubKey(OptionsKey, True)
         Assert.Equal({"OPEN", "OPEN1"}, options.GetValueNames().OrderBy(Function(n) n))
         Assert.Equal("/A ""xCELLhash.connect""", options.GetValue("OPEN1"))
         Assert.Equal("02", TryCnt())
+
+        ' Without Excel's native InstallRoot key the value still goes where Excel reads it.
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\Microsoft\Office\16.0\Excel\InstallRoot")
+        options.DeleteValue("OPEN1")
+        Using New Dialogs
+            Connect(app)
+        End Using
+        Assert.Equal("/A ""xCELLhash.connect""", Registry.CurrentUser.OpenSubKey(OptionsKey).GetValue("OPEN1"))
     End Sub
 
     <Fact>
@@ -135,6 +145,12 @@ Public Class AddinTests
             ribbon.Click("btnFile")
             Assert.True(dialogs.Saw("greater than 20 megabytes"))
             Assert.Null(app.Cells(2, 1).Value)
+        End Using
+        ' Cancelled with several empty cells selected: the dialog is shown once.
+        Using dialogs As New Dialogs From {{"Hash a file", DialogResult.Cancel}}
+            app.Range(app.Cells(2, 1), app.Cells(3, 2)).Select()
+            LoadRibbon(Connect(app)).Click("btnFile")
+            Assert.Equal(1, dialogs.Seen.Count)
         End Using
     End Sub
 

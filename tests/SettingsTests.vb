@@ -1,5 +1,6 @@
 Imports xCELLhash.modGlobals
 Imports xCELLhash.modGetSystemInfo
+Imports xCELLhash
 
 ''' <summary>The settings file the installer and the add-in share, and the hashing they both use.</summary>
 Public Class SettingsTests
@@ -28,5 +29,36 @@ Public Class SettingsTests
         File.WriteAllText(name, "abc")
         Assert.Equal(known(2), myHasher(name, True, "SHA256"))
         Assert.Equal("File not found. Unable to hash.", myHasher(name & ".missing", True, "MD5"))
+    End Sub
+
+    <Fact>
+    Public Sub AKeyFileWithMetadataKeepsItsKeyThroughUnprotectAndRead()
+        Dim keyFile = NewFolder() & "key.bin"
+        clsSymmetricEncr.AlgorithmName = "RIJNDAEL"
+        clsSymmetricEncr.ProtectKey = True
+        clsSymmetricEncr.GenerateKey(keyFile, "ABC")
+        clsSymmetricEncr.changeKeyProtection(False, keyFile, "ABC")
+        clsSymmetricEncr.ProtectKey = False
+        Dim algorithm = Security.Cryptography.SymmetricAlgorithm.Create("RIJNDAEL")
+        Assert.Equal("ABC", clsSymmetricEncr.ReadKey(algorithm, keyFile, 3))
+        Assert.Equal(File.ReadAllBytes(keyFile).Skip(3), algorithm.Key)
+    End Sub
+
+    <Fact>
+    Public Sub NothingIsEncryptedUnderARandomKeyWhenTheKeyCannotBeSet()
+        Dim folder = NewFolder()
+        File.WriteAllText(folder & "in.txt", "abc")
+        File.WriteAllBytes(folder & "bad.key", New Byte(60) {})
+        clsSymmetricEncr.AlgorithmName = "RIJNDAEL"
+        clsSymmetricEncr.ProtectKey = False
+        Assert.Throws(Of Security.Cryptography.CryptographicException)(Sub() clsSymmetricEncr.EncryptFile(folder & "in.txt", folder & "out.bin", folder & "bad.key"))
+        Assert.False(File.Exists(folder & "out.bin"))
+
+        clsSymmetricEncr.gSalt = "short"
+        Dim password As New Security.SecureString
+        password.AppendChar("p"c)
+        Dim data As New MemoryStream
+        data.Write(New Byte(15) {}, 0, 16)
+        Assert.Throws(Of ArgumentException)(Sub() clsSymmetricEncr.EncryptString2(data, Nothing, password))
     End Sub
 End Class

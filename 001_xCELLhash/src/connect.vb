@@ -250,18 +250,19 @@ Public Class connect
         ' Keeps the text after the last dot and appends ".0". For example, "a.b.14" gives "14.0",
         ' the form used in the Office registry paths.
         SheetsVersion = SheetsVersion.Substring(SheetsVersion.LastIndexOf(".") + 1) & ".0"
-        ' On a 64-bit OS, the Options key is created under Wow6432Node when no native InstallRoot
-        ' key exists in the local machine hive.
+        ' The current user's Options key is not redirected to Wow6432Node, so Excel reads it at
+        ' the same path whether or not a native InstallRoot key exists in the local machine hive.
         If getOSarchitecture() = 64 Then
             regInstallRoot = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Office\" & SheetsVersion & "\Excel\InstallRoot", False)
             If IsNothing(regInstallRoot) Then
-                regUserOptions = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\Wow6432Node\Microsoft\Office\" & SheetsVersion & "\Excel\Options\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                regUserOptions = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & SheetsVersion & "\Excel\Options\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Else
                 regUserOptions = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & SheetsVersion & "\Excel\Options\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                regInstallRoot.Close()
             End If
         Else
-            ' On a 32-bit OS the key is only opened, not created.
-            regUserOptions = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Office\" & SheetsVersion & "\Excel\Options\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            ' On a 32-bit OS the key is created too when Excel has not written it yet.
+            regUserOptions = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & SheetsVersion & "\Excel\Options\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         End If
         ' maxIndex ends as the number of OPEN* values minus one. If any of them already loads this
         ' add-in, the routine exits without writing or asking for a restart.
@@ -270,6 +271,7 @@ Public Class connect
             If valID.StartsWith("OPEN") Then
                 maxIndex = maxIndex + 1
                 If CBool(regUserOptions.GetValue(valID).contains("xCELLhash.connect")) Then
+                    regUserOptions.Close()
                     Exit Sub
                 End If
             End If
@@ -283,6 +285,7 @@ Public Class connect
             maxIndex += 1
             regUserOptions.SetValue("OPEN" & maxIndex.ToString(), "/A ""xCELLhash.connect""", Microsoft.Win32.RegistryValueKind.String)
         End If
+        regUserOptions.Close()
         MsgBox("To complete installation you will need to restart Microsoft Office Excel.", vbOKOnly, "xCELLhash: Please restart Excel")
     End Sub
 
@@ -449,8 +452,9 @@ Public Class connect
     ''' </summary>
     Public Sub myFile(Optional ByVal control As Microsoft.Office.Core.IRibbonControl = Nothing)
         If myLicChecker() Then
-            ' Only the first cell of the selection is used; the loop always ends after one pass. A
-            ' file is hashed only into an empty cell.
+            ' Only the first cell of the selection is used; the loop always ends after one pass,
+            ' also when the dialog is cancelled or hashing fails. A file is hashed only into an
+            ' empty cell.
             For Each cell In applicationObject.Selection
                 Try
                     If String.IsNullOrEmpty(cell.Value) Then
@@ -471,9 +475,10 @@ Public Class connect
                     Else
                         MsgBox("Please select an empty cell to write hashed data to.", vbOKOnly, "xCELLhash")
                     End If
-                    Exit For
                 Catch ex As Exception
+                    Cursor.Current = Cursors.Default
                 End Try
+                Exit For
             Next
         End If
     End Sub

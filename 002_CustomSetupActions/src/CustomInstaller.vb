@@ -195,8 +195,8 @@ Imports Microsoft.Win32
                     form3.ShowDialog()
 
                     ' The dialog returns "user,password", or "CANCEL" as the first field, which
-                    ' ends registration.
-                    Dim sCredentials() = form3.PassedText.Split(",")
+                    ' ends registration. Only the first comma splits, so the password may hold more.
+                    Dim sCredentials() = form3.PassedText.Split({","c}, 2)
                     If sCredentials(0).Equals("CANCEL") Then Throw New Exception("Proxy Credentials Cancelled.")
 
                     sCreds(0) = sCredentials(0).ToString()

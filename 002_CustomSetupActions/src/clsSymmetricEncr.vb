@@ -70,9 +70,9 @@ Friend Class clsSymmetricEncr
     ''' <param name="Size">Largo del byte blob para la salt</param>
     ''' <remarks>Esta función genera una salt string en gSalt.</remarks>
     Friend Shared Sub GenerateSalt(ByVal Size As Integer)
-        ' VB declares the upper bound, so Size 16 gives 17 random bytes, which encode to 24
-        ' Base64 characters.
-        Dim saltBytes(Size) As Byte
+        ' VB declares the upper bound, so Size - 1 gives Size random bytes, e.g. 16 bytes encode to
+        ' 24 Base64 characters.
+        Dim saltBytes(Size - 1) As Byte
         Dim random As New RNGCryptoServiceProvider()
         Call random.GetBytes(saltBytes)
         gSalt = System.Convert.ToBase64String(saltBytes)
@@ -158,14 +158,6 @@ Friend Class clsSymmetricEncr
             If Not (oKeyFileHandle Is Nothing) Then oKeyFileHandle.Dispose()
         End Try
 
-        'Use SHA256Managed if the key length is not one of the known sizes
-        If protectedKey.Length <> 32 And protectedKey.Length <> 61 And protectedKey.Length <> 207 And protectedKey.Length <> 291 Then
-            Dim sha As New SHA256Managed()
-            ' The size test covers the whole file, metadata included. Any other total size is
-            ' replaced by its 32-byte digest before the metadata split below.
-            protectedKey = sha.ComputeHash(protectedKey)
-        End If
-
         If keyMetaDataSize > 0 Then
             ' For example, keyMetaDataSize 3 on a 35-byte file yields 3 metadata bytes and a
             ' 32-byte key.
@@ -174,6 +166,14 @@ Friend Class clsSymmetricEncr
             keyMetaData = System.Text.Encoding.UTF8.GetString(metadata)
             Array.Clear(metadata, 0, metadata.Length)
             metadata = Nothing
+        End If
+
+        'Use SHA256Managed if the key length is not one of the known sizes
+        If protectedKey.Length <> 32 And protectedKey.Length <> 61 And protectedKey.Length <> 207 And protectedKey.Length <> 291 Then
+            Dim sha As New SHA256Managed()
+            ' The size test covers the key alone, after the metadata split above. Any other size
+            ' is replaced by its 32-byte digest.
+            protectedKey = sha.ComputeHash(protectedKey)
         End If
 
         'set the algorithm key
@@ -233,7 +233,7 @@ Friend Class clsSymmetricEncr
         ' VB compares a string with Nothing as an empty string, so an empty keyfile also
         ' selects the password path.
         If keyfile <> Nothing Then
-            ReadKey(algorithm, keyfile, 0)
+            If ReadKey(algorithm, keyfile, 0) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
         Else
             ' PBKDF2 with the default 1000 SHA-1 iterations. gSalt must not be Nothing and
             ' needs at least 8 ASCII characters. The 32-byte key suits AES or Rijndael only.
@@ -298,7 +298,7 @@ Friend Class clsSymmetricEncr
             Case Else
         End Select
         If keyfile <> Nothing Then
-            ReadKey(algorithm, keyfile, 0)
+            If ReadKey(algorithm, keyfile, 0) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
         Else
             Dim pdb As New Rfc2898DeriveBytes(password, System.Text.Encoding.ASCII.GetBytes(gSalt))
             algorithm.Key = pdb.GetBytes(32)
@@ -352,7 +352,7 @@ Friend Class clsSymmetricEncr
 
         End Select
         If keyfile <> Nothing Then
-            ReadKey(algorithm, keyfile, 0)
+            If ReadKey(algorithm, keyfile, 0) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
         Else
             Dim pdb As New Rfc2898DeriveBytes(password, System.Text.Encoding.ASCII.GetBytes(gSalt))
             algorithm.Key = pdb.GetBytes(32)
@@ -408,7 +408,7 @@ Friend Class clsSymmetricEncr
 
         'Set up the algorithm.
         If keyfile <> Nothing Then
-            ReadKey(algorithm, keyfile, 0)
+            If ReadKey(algorithm, keyfile, 0) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
         Else
             Dim pdb As New Rfc2898DeriveBytes(password, System.Text.Encoding.ASCII.GetBytes(gSalt))
             algorithm.Key = pdb.GetBytes(32)
@@ -454,7 +454,7 @@ Friend Class clsSymmetricEncr
 
         'Set up the algorithm.
         If keyfile <> Nothing Then
-            ReadKey(algorithm, keyfile, keyFileMetaSize)
+            If ReadKey(algorithm, keyfile, keyFileMetaSize) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
         Else
 
             ' password must not be Nothing on this path, or SecureStringToBSTR throws before
@@ -467,6 +467,7 @@ Friend Class clsSymmetricEncr
                 ' derivation throws.
                 pdb.Reset()
             Catch ex As Exception
+                Throw
             Finally
                 ' clean up references to the passphrase
                 System.Runtime.InteropServices.Marshal.ZeroFreeBSTR(phrase)
@@ -520,7 +521,7 @@ Friend Class clsSymmetricEncr
 
         'Set up the algorithm.
         If keyfile <> Nothing Then
-            ReadKey(algorithm, keyfile, keyFileMetaSize)
+            If ReadKey(algorithm, keyfile, keyFileMetaSize) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
         Else
             ' As in DecyrptString2, password must not be Nothing here.
             Dim phrase As IntPtr = System.Runtime.InteropServices.Marshal.SecureStringToBSTR(password)
@@ -530,6 +531,7 @@ Friend Class clsSymmetricEncr
                 algorithm.Key = pdb.GetBytes(32)
                 pdb.Reset()
             Catch ex As Exception
+                Throw
             Finally
                 ' clean up references to the passphrase
                 System.Runtime.InteropServices.Marshal.ZeroFreeBSTR(phrase)
@@ -609,10 +611,9 @@ Friend Class clsSymmetricEncr
         End Try
 
         If keyMetaData IsNot Nothing Then
-            ' The split uses the character count of keyMetaData. It lines up with
-            ' GenerateKey's UTF-8 bytes only when each character encodes to one byte.
-            Dim metadata() As Byte = keyData.Take(keyMetaData.Length).ToArray
-            keyData = keyData.Skip(keyMetaData.Length).Take(keyData.Length - keyMetaData.Length).ToArray
+            ' The split uses the UTF-8 byte count of keyMetaData, as GenerateKey wrote it.
+            Dim metadata() As Byte = keyData.Take(System.Text.Encoding.UTF8.GetByteCount(keyMetaData)).ToArray
+            keyData = keyData.Skip(metadata.Length).Take(keyData.Length - metadata.Length).ToArray
             Dim metadataBytes() As Byte
 
             If bprotectKey Then
@@ -620,16 +621,15 @@ Friend Class clsSymmetricEncr
                     keyData = ProtectedData.Protect(keyData, Nothing, DataProtectionScope.LocalMachine)
                     metadataBytes = System.Text.Encoding.UTF8.GetBytes(keyMetaData)
                 Catch ex As Exception
-                    ' On a DPAPI failure with metadata the method returns quietly and the file
-                    ' stays as it was. Without metadata the exception propagates.
-                    Exit Sub
+                    ' On a DPAPI failure the exception propagates and the file stays as it was.
+                    Throw
                 End Try
             Else
                 Try
                     keyData = ProtectedData.Unprotect(keyData, Nothing, DataProtectionScope.LocalMachine)
                     metadataBytes = System.Text.Encoding.UTF8.GetBytes(keyMetaData)
                 Catch ex As Exception
-                    Exit Sub
+                    Throw
                 End Try
             End If
 
@@ -652,8 +652,9 @@ Friend Class clsSymmetricEncr
         End If
 
         ' The check runs before the file is reopened, so an unexpected size leaves the
-        ' original file untouched. With metadata, the size counts the prefix too.
-        If keyData.Length <> 32 And keyData.Length <> 61 And keyData.Length <> 207 And keyData.Length <> 291 Then Throw New ApplicationException("KEYLENGTH: " & keyData.Length)
+        ' original file untouched. With metadata, the size is that of the key after the prefix.
+        Dim keyLength As Integer = keyData.Length - If(keyMetaData Is Nothing, 0, System.Text.Encoding.UTF8.GetByteCount(keyMetaData))
+        If keyLength <> 32 And keyLength <> 61 And keyLength <> 207 And keyLength <> 291 Then Throw New ApplicationException("KEYLENGTH: " & keyLength)
 
         oKeyFileHandle = Nothing
         Try

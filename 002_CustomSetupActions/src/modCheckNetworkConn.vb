@@ -35,9 +35,11 @@ Module modCheckNetworkConn
         Get
             ' This is only a starting point. 
             Try
-                ' Only the first address for the local host name is compared. A resolver failure
-                ' or an empty list counts as not connected.
-                Return Not (Dns.GetHostEntry(Dns.GetHostName()).AddressList(0).ToString() = IPAddress.Parse("127.0.0.1").ToString())
+                ' Only the first address for the local host name is compared: the IPv4 or IPv6
+                ' loopback or an IPv6 link-local address, a resolver failure or an empty list
+                ' counts as not connected.
+                Dim hostAddress As IPAddress = Dns.GetHostEntry(Dns.GetHostName()).AddressList(0)
+                Return Not (hostAddress.ToString() = IPAddress.Parse("127.0.0.1").ToString() Or hostAddress.Equals(IPAddress.IPv6Loopback) Or hostAddress.IsIPv6LinkLocal)
             Catch ex As Exception
                 Return False
             End Try

@@ -216,8 +216,9 @@ Module modGetSystemInfo
         On Error Resume Next
         Dim managClass As New ManagementClass("Win32_DiskDrive")
         For Each obj As ManagementObject In managClass.GetInstances()
-            ' Only the first disk enumerated is read.
-            Return CStr(obj("Signature").ToString)
+            ' Only the first disk enumerated is read. A GPT disk has no Signature, so its
+            ' SerialNumber is taken instead.
+            Return CStr(If(obj("Signature"), obj("SerialNumber")).ToString)
         Next
     End Function
     Friend Function getHardDriveModel() As String

@@ -3,6 +3,7 @@ Imports System.Net
 Imports System.Text
 Module modWebRequest
     Friend Function getWebRequest(myURI As String, blnModeBinary As Boolean, Optional strRequestMethod As String = "GET", Optional strPostData As String = Nothing, Optional strUserAgent As String = Nothing, Optional strProxyUserName As String = Nothing, Optional strProxyPassword As String = Nothing, Optional strProxyServer As String = Nothing) As String
+        Dim resp As HttpWebResponse = Nothing
         Try
             Dim req As HttpWebRequest = CType(WebRequest.Create(myURI), HttpWebRequest)
 
@@ -35,7 +36,7 @@ Module modWebRequest
                 postStream.Close()
             End If
             req.UserAgent = strUserAgent
-            Dim resp As HttpWebResponse = CType(req.GetResponse, HttpWebResponse)
+            resp = CType(req.GetResponse, HttpWebResponse)
             Dim respStream As Stream = resp.GetResponseStream
             If blnModeBinary = True Then
                 Dim binReader As BinaryReader = New BinaryReader(respStream)
@@ -52,6 +53,8 @@ Module modWebRequest
             resp.Close()
             Return getWebRequest
         Catch ex As Exception
+            ' A failed read releases the response and its connection here.
+            If resp IsNot Nothing Then resp.Close()
             ' Proxy authentication failure is signalled by the string "-1". Every other failure
             ' throws a general exception without the original detail.
             If ex.Message.Contains("The remote server returned an error: (407) Proxy Authentication Required.") Then
