@@ -244,26 +244,14 @@ Public Class connect
     ''' </summary>
     Private Sub regAutomationAddin()
         Dim SheetsVersion As String
-        Dim regInstallRoot As Microsoft.Win32.RegistryKey
         Dim regUserOptions As Microsoft.Win32.RegistryKey
         SheetsVersion = getExcelVersion()
         ' Keeps the text after the last dot and appends ".0". For example, "a.b.14" gives "14.0",
         ' the form used in the Office registry paths.
         SheetsVersion = SheetsVersion.Substring(SheetsVersion.LastIndexOf(".") + 1) & ".0"
         ' The current user's Options key is not redirected to Wow6432Node, so Excel reads it at
-        ' the same path whether or not a native InstallRoot key exists in the local machine hive.
-        If getOSarchitecture() = 64 Then
-            regInstallRoot = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Office\" & SheetsVersion & "\Excel\InstallRoot", False)
-            If IsNothing(regInstallRoot) Then
-                regUserOptions = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & SheetsVersion & "\Excel\Options\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
-            Else
-                regUserOptions = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & SheetsVersion & "\Excel\Options\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
-                regInstallRoot.Close()
-            End If
-        Else
-            ' On a 32-bit OS the key is created too when Excel has not written it yet.
-            regUserOptions = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & SheetsVersion & "\Excel\Options\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
-        End If
+        ' this one path on a 32- or 64-bit OS, and it is created when Excel has not written it yet.
+        regUserOptions = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & SheetsVersion & "\Excel\Options\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         ' maxIndex ends as the number of OPEN* values minus one. If any of them already loads this
         ' add-in, the routine exits without writing or asking for a restart.
         Dim maxIndex As Integer = -1

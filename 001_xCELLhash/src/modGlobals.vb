@@ -46,8 +46,4 @@ Module modGlobals
         End Try
         Return dictLic
     End Function
-
-    Friend Function getOSarchitecture() As Integer
-        Return If(Environment.Is64BitOperatingSystem, 64, 32)
-    End Function
 End Module

@@ -140,8 +140,8 @@ Friend Class clsSymmetricEncr
     ''' <remarks>Esta función lee un archivo con una llave y genera la llave para el algoritmo</remarks>
     Friend Shared Function ReadKey(ByVal algorithm As SymmetricAlgorithm, ByVal keyfile As String, Optional ByVal keyMetaDataSize As Integer = 0) As String
 
-        ' Returns the metadata text, Nothing when keyMetaDataSize is 0, or "ERROR" when the
-        ' key could not be set.
+        ' Returns the metadata text, or Nothing when keyMetaDataSize is 0. Throws
+        ' CryptographicException when the key could not be set.
         Dim keyMetaData As String = Nothing
 
         Dim oKeyFileHandle As System.IO.FileStream = Nothing
@@ -180,13 +180,14 @@ Friend Class clsSymmetricEncr
         Try
             If ProtectKey Then
                 ' Unprotect and the Key setter both throw on a foreign blob or an unsupported
-                ' key size. Either way the algorithm keeps the key it already had.
+                ' key size. Either way the algorithm keeps its random key, so no caller may go on.
                 algorithm.Key = ProtectedData.Unprotect(protectedKey, Nothing, DataProtectionScope.LocalMachine)
             Else
                 algorithm.Key = protectedKey
             End If
         Catch ex As Exception
-            keyMetaData = "ERROR"
+            Array.Clear(protectedKey, 0, protectedKey.Length)
+            Throw New CryptographicException("Error reading key file.")
         End Try
         Array.Clear(protectedKey, 0, protectedKey.Length)
         protectedKey = Nothing
@@ -233,7 +234,7 @@ Friend Class clsSymmetricEncr
         ' VB compares a string with Nothing as an empty string, so an empty keyfile also
         ' selects the password path.
         If keyfile <> Nothing Then
-            If ReadKey(algorithm, keyfile, 0) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
+            ReadKey(algorithm, keyfile, 0)
         Else
             ' PBKDF2 with the default 1000 SHA-1 iterations. gSalt must not be Nothing and
             ' needs at least 8 ASCII characters. The 32-byte key suits AES or Rijndael only.
@@ -298,7 +299,7 @@ Friend Class clsSymmetricEncr
             Case Else
         End Select
         If keyfile <> Nothing Then
-            If ReadKey(algorithm, keyfile, 0) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
+            ReadKey(algorithm, keyfile, 0)
         Else
             Dim pdb As New Rfc2898DeriveBytes(password, System.Text.Encoding.ASCII.GetBytes(gSalt))
             algorithm.Key = pdb.GetBytes(32)
@@ -352,7 +353,7 @@ Friend Class clsSymmetricEncr
 
         End Select
         If keyfile <> Nothing Then
-            If ReadKey(algorithm, keyfile, 0) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
+            ReadKey(algorithm, keyfile, 0)
         Else
             Dim pdb As New Rfc2898DeriveBytes(password, System.Text.Encoding.ASCII.GetBytes(gSalt))
             algorithm.Key = pdb.GetBytes(32)
@@ -408,7 +409,7 @@ Friend Class clsSymmetricEncr
 
         'Set up the algorithm.
         If keyfile <> Nothing Then
-            If ReadKey(algorithm, keyfile, 0) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
+            ReadKey(algorithm, keyfile, 0)
         Else
             Dim pdb As New Rfc2898DeriveBytes(password, System.Text.Encoding.ASCII.GetBytes(gSalt))
             algorithm.Key = pdb.GetBytes(32)
@@ -454,7 +455,7 @@ Friend Class clsSymmetricEncr
 
         'Set up the algorithm.
         If keyfile <> Nothing Then
-            If ReadKey(algorithm, keyfile, keyFileMetaSize) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
+            ReadKey(algorithm, keyfile, keyFileMetaSize)
         Else
 
             ' password must not be Nothing on this path, or SecureStringToBSTR throws before
@@ -521,7 +522,7 @@ Friend Class clsSymmetricEncr
 
         'Set up the algorithm.
         If keyfile <> Nothing Then
-            If ReadKey(algorithm, keyfile, keyFileMetaSize) = "ERROR" Then Throw New CryptographicException("Error reading key file.")
+            ReadKey(algorithm, keyfile, keyFileMetaSize)
         Else
             ' As in DecyrptString2, password must not be Nothing here.
             Dim phrase As IntPtr = System.Runtime.InteropServices.Marshal.SecureStringToBSTR(password)
@@ -610,10 +611,11 @@ Friend Class clsSymmetricEncr
             If Not (oKeyFileHandle Is Nothing) Then oKeyFileHandle.Dispose()
         End Try
 
+        ' The prefix is the UTF-8 byte count of keyMetaData, as GenerateKey wrote it.
+        Dim metadataLength As Integer = If(keyMetaData Is Nothing, 0, System.Text.Encoding.UTF8.GetByteCount(keyMetaData))
         If keyMetaData IsNot Nothing Then
-            ' The split uses the UTF-8 byte count of keyMetaData, as GenerateKey wrote it.
-            Dim metadata() As Byte = keyData.Take(System.Text.Encoding.UTF8.GetByteCount(keyMetaData)).ToArray
-            keyData = keyData.Skip(metadata.Length).Take(keyData.Length - metadata.Length).ToArray
+            Dim metadata() As Byte = keyData.Take(metadataLength).ToArray
+            keyData = keyData.Skip(metadataLength).Take(keyData.Length - metadataLength).ToArray
             Dim metadataBytes() As Byte
 
             If bprotectKey Then
@@ -653,7 +655,7 @@ Friend Class clsSymmetricEncr
 
         ' The check runs before the file is reopened, so an unexpected size leaves the
         ' original file untouched. With metadata, the size is that of the key after the prefix.
-        Dim keyLength As Integer = keyData.Length - If(keyMetaData Is Nothing, 0, System.Text.Encoding.UTF8.GetByteCount(keyMetaData))
+        Dim keyLength As Integer = keyData.Length - metadataLength
         If keyLength <> 32 And keyLength <> 61 And keyLength <> 207 And keyLength <> 291 Then Throw New ApplicationException("KEYLENGTH: " & keyLength)
 
         oKeyFileHandle = Nothing
