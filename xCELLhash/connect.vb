@@ -77,9 +77,9 @@ Public Class connect
                 MsgBox(ex.Message & vbNewLine & vbNewLine & "If the problem persists, please re-install the application.", vbCritical, "xCELLhash")
                 OnDisconnection(ext_DisconnectMode.ext_dm_UserClosed, custom)
             ElseIf ex.Message.Contains("[2") Then
-                Dim testForm As New Form1
+                Dim licenseForm As New Form1
                 MsgBox(ex.Message, vbOKOnly, "xCELLhash")
-                testForm.ShowDialog()
+                licenseForm.ShowDialog()
                 OnDisconnection(ext_DisconnectMode.ext_dm_UserClosed, custom)
             End If
         End Try
@@ -123,7 +123,7 @@ Public Class connect
         Try
             ' The custom ribbon is returned only for version 12 and later. Any failure returns
             ' Nothing, so no custom ribbon is loaded.
-            If CType(applicationObject.Version.ToString, Integer) >= 12 Then
+            If CType(applicationObject.Version, Integer) >= 12 Then
                 Return My.Resources.ribbon
             End If
         Catch ex As Exception
@@ -156,8 +156,8 @@ Public Class connect
     End Sub
 
     Public Sub myFormLauncher(ByVal control As Microsoft.Office.Core.IRibbonControl)
-        Dim testform As New Form1()
-        testform.ShowDialog()
+        Dim licenseForm As New Form1()
+        licenseForm.ShowDialog()
     End Sub
 
     ''' <summary>
@@ -243,15 +243,15 @@ Public Class connect
     ''' Registers automation addin in the system in order to provide user defined functionality.
     ''' </summary>
     Private Sub regAutomationAddin()
-        Dim SheetsVersion As String
+        Dim sExcelVersion As String
         Dim regUserOptions As Microsoft.Win32.RegistryKey
-        SheetsVersion = getExcelVersion()
+        sExcelVersion = getExcelVersion()
         ' Keeps the text after the last dot and appends ".0". For example, "a.b.14" gives "14.0",
         ' the form used in the Office registry paths.
-        SheetsVersion = SheetsVersion.Substring(SheetsVersion.LastIndexOf(".") + 1) & ".0"
+        sExcelVersion = sExcelVersion.Substring(sExcelVersion.LastIndexOf(".") + 1) & ".0"
         ' The current user's Options key is not redirected to Wow6432Node, so Excel reads it at
         ' this one path on a 32- or 64-bit OS, and it is created when Excel has not written it yet.
-        regUserOptions = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & SheetsVersion & "\Excel\Options\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+        regUserOptions = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & sExcelVersion & "\Excel\Options\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         ' maxIndex ends as the number of OPEN* values minus one. If any of them already loads this
         ' add-in, the routine exits without writing or asking for a restart.
         Dim maxIndex As Integer = -1
@@ -304,7 +304,7 @@ Public Class connect
     ''' Select data to hash based on the cell / selection type.
     ''' </summary>
     Private Sub myDataSelector(ByVal sHashType As String)
-        Dim i As Long, i2 As Object, j As Long, j2 As Long, k As Long
+        Dim iFirst As Long, iOffset As Long, iStart As Long, iEnd As Long, iLast As Long
 
         If MsgBox("WARNING! Hashing of data is a destructive process and cannot be undone." & vbNewLine & "You should only continue if you have a copy of your data." & vbNewLine & vbNewLine & "Do you want to proceed?", MsgBoxStyle.YesNo, "Proceed with data hashing?") = MsgBoxResult.No Then
             Exit Sub
@@ -327,47 +327,47 @@ Public Class connect
             applicationObject.ActiveSheet.usedrange.select()
         ElseIf applicationObject.Selection.rows.count = applicationObject.ActiveSheet.rows.count Then
             With applicationObject
-                For i2 = 0 To .Selection.Columns.Count - 1
+                For iOffset = 0 To .Selection.Columns.Count - 1
                     ' End(xlDown) starts from row 1 of the column. It lands on the first filled
                     ' row when row 1 is empty.
-                    i = .Range(.Cells(1, .Selection.Column + i2), .Cells(.Rows.Count, .Selection.Column + i2)).End(Excel.XlDirection.xlDown).Row
+                    iFirst = .Range(.Cells(1, .Selection.Column + iOffset), .Cells(.Rows.Count, .Selection.Column + iOffset)).End(Excel.XlDirection.xlDown).Row
                     ' End(xlUp) from the last sheet row gives the last filled row of the column.
-                    k = .Cells(.Rows.Count, .Selection.Column + i2).End(Excel.XlDirection.xlUp).Row
-                    ' j starts at 0, so the first column always sets it. After that j keeps the
-                    ' smallest start row and j2 the largest end row across the selected columns.
-                    If i < j Or j = 0 Then j = i
-                    If k > j2 Or j2 = 1 Then j2 = k
+                    iLast = .Cells(.Rows.Count, .Selection.Column + iOffset).End(Excel.XlDirection.xlUp).Row
+                    ' iStart starts at 0, so the first column always sets it. After that iStart keeps
+                    ' the smallest start row and iEnd the largest end row across the selected columns.
+                    If iFirst < iStart Or iStart = 0 Then iStart = iFirst
+                    If iLast > iEnd Or iEnd = 1 Then iEnd = iLast
                     Try
                         ' An empty cell has no value, so ToString throws and row 1 is not used as
                         ' the start. A filled row 1 forces the start to row 1.
-                        If .Cells(1, .Selection.column + i2).value.ToString <> String.Empty Then
-                            j = 1
+                        If .Cells(1, .Selection.column + iOffset).value.ToString <> String.Empty Then
+                            iStart = 1
                         End If
                     Catch ex As Exception
                     End Try
                 Next
                 ' When the selection begins in column 1, the start row is always 1.
-                If .Selection.Column = 1 Then j = 1
-                .Range(.Cells(j, .Selection.Column), .Cells(j2, .Selection.Column + .Selection.Columns.Count - 1)).Select()
+                If .Selection.Column = 1 Then iStart = 1
+                .Range(.Cells(iStart, .Selection.Column), .Cells(iEnd, .Selection.Column + .Selection.Columns.Count - 1)).Select()
             End With
         ElseIf applicationObject.Selection.columns.count = applicationObject.ActiveSheet.columns.count Then
             With applicationObject
-                For i2 = 0 To .Selection.Rows.Count - 1
+                For iOffset = 0 To .Selection.Rows.Count - 1
                     ' This is the same trimming as for whole columns, turned sideways: the start
                     ' and end columns are found per selected row.
-                    i = .Range(.Cells(.Selection.Row + i2, 1), .Cells(.Selection.Row + i2, .Columns.Count)).End(Excel.XlDirection.xlToRight).Column
-                    k = .Cells(.Selection.Row + i2, .Columns.Count).End(Excel.XlDirection.xlToLeft).Column
-                    If i < j Or j = 0 Then j = i
-                    If k > j2 Or j2 = 1 Then j2 = k
+                    iFirst = .Range(.Cells(.Selection.Row + iOffset, 1), .Cells(.Selection.Row + iOffset, .Columns.Count)).End(Excel.XlDirection.xlToRight).Column
+                    iLast = .Cells(.Selection.Row + iOffset, .Columns.Count).End(Excel.XlDirection.xlToLeft).Column
+                    If iFirst < iStart Or iStart = 0 Then iStart = iFirst
+                    If iLast > iEnd Or iEnd = 1 Then iEnd = iLast
                     Try
-                        If .Cells(.Selection.row + i2, 1).value.ToString <> String.Empty Then
-                            j = 1
+                        If .Cells(.Selection.row + iOffset, 1).value.ToString <> String.Empty Then
+                            iStart = 1
                         End If
                     Catch ex As Exception
                     End Try
                 Next
-                If .Selection.row = 1 Then j = 1
-                .Range(.Cells(.Selection.Row, j), .Cells(.Selection.Row + .Selection.Rows.Count - 1, j2)).Select()
+                If .Selection.row = 1 Then iStart = 1
+                .Range(.Cells(.Selection.Row, iStart), .Cells(.Selection.Row + .Selection.Rows.Count - 1, iEnd)).Select()
             End With
         End If
 
@@ -446,15 +446,15 @@ Public Class connect
             For Each cell In applicationObject.Selection
                 Try
                     If String.IsNullOrEmpty(cell.Value) Then
-                        Dim fHTH As New Form2
-                        fHTH.ShowDialog()
+                        Dim fHashFile As New Form2
+                        fHashFile.ShowDialog()
                         Dim fiTemp As New System.IO.FileInfo(g_FileToHash)
                         ' 20971520 bytes is 20 × 1024 × 1024, i.e. 20 MB.
                         If fiTemp.Length > 20971520 Then
                             If MsgBox("The selected file is greater than 20 megabytes and could take several minutes to hash." & vbNewLine & vbNewLine & "Do you want to continue?", MsgBoxStyle.YesNo, "xCELLhash") = MsgBoxResult.No Then Exit Sub
                         End If
                         Cursor.Current = Cursors.WaitCursor
-                        cell.Value = MyHasher(g_FileToHash, True, g_SelectedHash)
+                        cell.Value = myHasher(g_FileToHash, True, g_SelectedHash)
                         Cursor.Current = Cursors.Default
                         ' The chosen file and algorithm are cleared so the next run does not reuse
                         ' them.
@@ -479,34 +479,34 @@ Public Class connect
     ''' </summary>
     Public Function _MD5(ByVal CellToMD5 As String) As String
         applicationObject.Volatile(bAppVolatile)
-        Return MyHasher(CellToMD5.ToString(), False, "MD5")
+        Return myHasher(CellToMD5.ToString(), False, "MD5")
     End Function
 
     Public Function _SHA1(ByVal CellToSHA1 As String) As String
         applicationObject.Volatile(bAppVolatile)
-        Return MyHasher(CellToSHA1.ToString(), False, "SHA1")
+        Return myHasher(CellToSHA1.ToString(), False, "SHA1")
     End Function
 
     Public Function _SHA256(ByVal CellToSHA256 As String) As String
         applicationObject.Volatile(bAppVolatile)
-        Return MyHasher(CellToSHA256.ToString(), False, "SHA256")
+        Return myHasher(CellToSHA256.ToString(), False, "SHA256")
     End Function
 
     Public Function _SHA384(ByVal CellToSHA384 As String) As String
         applicationObject.Volatile(bAppVolatile)
-        Return MyHasher(CellToSHA384.ToString(), False, "SHA384")
+        Return myHasher(CellToSHA384.ToString(), False, "SHA384")
     End Function
 
     Public Function _SHA512(ByVal CellToSHA512 As String) As String
         applicationObject.Volatile(bAppVolatile)
-        Return MyHasher(CellToSHA512.ToString(), False, "SHA512")
+        Return myHasher(CellToSHA512.ToString(), False, "SHA512")
     End Function
 
     ''' <summary>
     ''' Provides a method to allow users to hash directly from the formula bar, to write hashed value for directly in another cell, or using VBA.
     ''' </summary>
     Public Function _HASHFILE(ByVal PathOfFileToHash As String, ByVal HashAlgorithm As String, Optional ByVal IgnoreFileSize As Boolean = False) As String
-        Dim sBuilder As String
+        Dim sHash As String
         applicationObject.Volatile(bAppVolatile)
 
         ' The algorithm name is case-insensitive, so "sha256" is accepted.
@@ -519,9 +519,9 @@ Public Class connect
                 Return "Selected file is greater than 20 megabytes. Set IgnoreFileSize to 'True' if you want to hash large files."
             Else
                 Cursor.Current = Cursors.WaitCursor
-                sBuilder = MyHasher(PathOfFileToHash.ToString(), True, HashAlgorithm)
+                sHash = myHasher(PathOfFileToHash, True, HashAlgorithm)
                 Cursor.Current = Cursors.Default
-                Return sBuilder
+                Return sHash
             End If
         Else
             Return "Please enter a hash algorithm (e.g. MD5, SHA1, SHA256, SHA384, or SHA512)."
@@ -542,12 +542,12 @@ Public Class connect
     End Sub
 
     Private Shared Function GetSubKeyName(ByVal type As Type) As String
-        Dim s2 As New System.Text.StringBuilder()
-        s2.Append("CLSID\{")
-        s2.Append(type.GUID.ToString().ToUpper())
-        s2.Append("}\Programmable")
+        Dim sbKeyName As New System.Text.StringBuilder()
+        sbKeyName.Append("CLSID\{")
+        sbKeyName.Append(type.GUID.ToString().ToUpper())
+        sbKeyName.Append("}\Programmable")
 
-        Return s2.ToString()
+        Return sbKeyName.ToString()
     End Function
 
     ''' <summary>
