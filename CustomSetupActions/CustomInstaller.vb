@@ -30,7 +30,7 @@ Imports Microsoft.Win32
         ' The value is cut at its last backslash, so a parameter ending in two backslashes keeps
         ' one, e.g. "C:\App\\" becomes "C:\App\". Every path below is built by appending straight
         ' onto this, so it depends on that trailing separator.
-        Dim sAppPath As String = Context.Parameters("DfltLocation").ToString().Remove(Context.Parameters("DfltLocation").ToString().LastIndexOf("\"))
+        Dim sAppPath As String = Context.Parameters("DfltLocation").Remove(Context.Parameters("DfltLocation").LastIndexOf("\"))
 
         ' Commit marks this file read-only, so the flag is cleared here before it is overwritten.
         If File.Exists(sAppPath & "Settings\license.xml") Then File.SetAttributes(sAppPath & "Settings\license.xml", FileAttribute.Normal)
@@ -51,8 +51,8 @@ Imports Microsoft.Win32
         Dim sAppPath As String = String.Empty
         Dim sInPath As String = String.Empty
         Try
-            sAppPath = Context.Parameters("DfltLocation").ToString().Remove(Context.Parameters("DfltLocation").ToString().LastIndexOf("\"))
-            sInPath = Context.Parameters("InstPth").ToString().Remove(Context.Parameters("InstPth").ToString().LastIndexOf("\"))
+            sAppPath = Context.Parameters("DfltLocation").Remove(Context.Parameters("DfltLocation").LastIndexOf("\"))
+            sInPath = Context.Parameters("InstPth").Remove(Context.Parameters("InstPth").LastIndexOf("\"))
         Catch ex As Exception
         End Try
 
@@ -114,20 +114,20 @@ Imports Microsoft.Win32
                 If getExcelArchitecture(getExcelVersion) = 64 And File.Exists(sAppPath & g_sAppName & ".dll") Then
                     '32/64 early bind 32/64 clean work around key to wow6432Node...
                     'http://support.microsoft.com/kb/554409 "This issue does not occur on 64-bit versions of Windows Vista or Windows 7."
-                    Dim xKey2 As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64).CreateSubKey("SOFTWARE\Microsoft\Office\Excel\Addins\" & g_sAppName & ".Connect", RegistryKeyPermissionCheck.ReadWriteSubTree)
-                    xKey2.SetValue("FriendlyName", g_sAppName, RegistryValueKind.String)
-                    xKey2.SetValue("Description", g_sAppDesc, RegistryValueKind.String)
+                    Dim regAddin As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64).CreateSubKey("SOFTWARE\Microsoft\Office\Excel\Addins\" & g_sAppName & ".Connect", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                    regAddin.SetValue("FriendlyName", g_sAppName, RegistryValueKind.String)
+                    regAddin.SetValue("Description", g_sAppDesc, RegistryValueKind.String)
                     ' LoadBehavior 3 makes Office load the add-in at startup.
-                    xKey2.SetValue("LoadBehavior", 3, RegistryValueKind.DWord)
+                    regAddin.SetValue("LoadBehavior", 3, RegistryValueKind.DWord)
 
                     ' The 64-bit RegAsm path comes from the running runtime folder, e.g.
                     ' ...\Framework\v4.0.30319\ becomes ...\Framework64\v4.0.30319\.
-                    Dim sRegAsm64Loc = RuntimeEnvironment.GetRuntimeDirectory().ToString().Replace("Framework", "Framework64") & "Regasm.exe"
+                    Dim sRegAsm64Loc = RuntimeEnvironment.GetRuntimeDirectory().Replace("Framework", "Framework64") & "Regasm.exe"
                     Dim myPSI As New ProcessStartInfo(sRegAsm64Loc)
                     myPSI.UseShellExecute = False
                     myPSI.RedirectStandardOutput = True
                     myPSI.RedirectStandardError = True
-                    myPSI.Arguments = "/SILENT /NOLOGO /CODEBASE " & Chr(34) & sAppPath & g_sAppName & ".dll" & Chr(34)
+                    myPSI.Arguments = "/SILENT /NOLOGO /CODEBASE " & ControlChars.Quote & sAppPath & g_sAppName & ".dll" & ControlChars.Quote
                     myPSI.WindowStyle = ProcessWindowStyle.Hidden
                     myPSI.CreateNoWindow = True
                     Dim NewProcess As New Process()
@@ -189,18 +189,18 @@ Imports Microsoft.Win32
                 If sProxySplit(1) = "AUTHENTICATE" Then
                     MessageBox.Show("xCELLhash needs To connect To the Internet To complete installation.", g_sAppName, MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1, MessageBoxOptions.ServiceNotification)
 
-                    Dim form3 As New frmProxyAuth With {.PassedText = sProxySplit(0)}
-                    form3.Activate()
-                    form3.TopMost = True
-                    form3.ShowDialog()
+                    Dim fProxyAuth As New frmProxyAuth With {.PassedText = sProxySplit(0)}
+                    fProxyAuth.Activate()
+                    fProxyAuth.TopMost = True
+                    fProxyAuth.ShowDialog()
 
                     ' The dialog returns "user,password", or "CANCEL" as the first field, which
                     ' ends registration. Only the first comma splits, so the password may hold more.
-                    Dim sCredentials() = form3.PassedText.Split({","c}, 2)
+                    Dim sCredentials() = fProxyAuth.PassedText.Split({","c}, 2)
                     If sCredentials(0).Equals("CANCEL") Then Throw New Exception("Proxy Credentials Cancelled.")
 
-                    sCreds(0) = sCredentials(0).ToString()
-                    sCreds(1) = sCredentials(1).ToString()
+                    sCreds(0) = sCredentials(0)
+                    sCreds(1) = sCredentials(1)
                 End If
             End If
 
@@ -231,12 +231,12 @@ Imports Microsoft.Win32
     End Sub
     Public Overrides Sub Rollback(savedState As IDictionary)
         MyBase.Rollback(savedState)
-        Dim sAppPath As String = Context.Parameters("DfltLocation").ToString().Remove(Context.Parameters("DfltLocation").ToString().LastIndexOf("\"))
+        Dim sAppPath As String = Context.Parameters("DfltLocation").Remove(Context.Parameters("DfltLocation").LastIndexOf("\"))
     End Sub
 
     Public Overrides Sub Uninstall(savedState As IDictionary)
         MyBase.Uninstall(savedState)
-        Dim sAppPath As String = Context.Parameters("DfltLocation").ToString().Remove(Context.Parameters("DfltLocation").ToString().LastIndexOf("\"))
+        Dim sAppPath As String = Context.Parameters("DfltLocation").Remove(Context.Parameters("DfltLocation").LastIndexOf("\"))
 
         If File.Exists(sAppPath & "Settings\user.dat") Then
             Try
@@ -273,10 +273,10 @@ Imports Microsoft.Win32
                 If getExcelArchitecture(getExcelVersion) = 64 And File.Exists(sAppPath & g_sAppName & ".dll") Then
                     '32/64 clean work around http://support.microsoft.com/kb/554409  
                     RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64).DeleteSubKeyTree("SOFTWARE\Microsoft\Office\Excel\Addins\" & g_sAppName & ".Connect")
-                    Dim sRegAsm64Loc = RuntimeEnvironment.GetRuntimeDirectory().ToString().Replace("Framework", "Framework64") & "Regasm.exe"
+                    Dim sRegAsm64Loc = RuntimeEnvironment.GetRuntimeDirectory().Replace("Framework", "Framework64") & "Regasm.exe"
                     Dim myPSI As New ProcessStartInfo(sRegAsm64Loc)
                     myPSI.UseShellExecute = False
-                    myPSI.Arguments = "/SILENT /NOLOGO /unregister " & Chr(34) & sAppPath & g_sAppName & ".dll" & Chr(34)
+                    myPSI.Arguments = "/SILENT /NOLOGO /unregister " & ControlChars.Quote & sAppPath & g_sAppName & ".dll" & ControlChars.Quote
                     myPSI.WindowStyle = ProcessWindowStyle.Hidden
                     myPSI.CreateNoWindow = True
                     Dim cmd64Process As New Process
