@@ -39,7 +39,7 @@ Module modCheckNetworkConn
                 ' loopback or an IPv6 link-local address, a resolver failure or an empty list
                 ' counts as not connected.
                 Dim hostAddress As IPAddress = Dns.GetHostEntry(Dns.GetHostName()).AddressList(0)
-                Return Not (hostAddress.ToString() = IPAddress.Parse("127.0.0.1").ToString() Or hostAddress.Equals(IPAddress.IPv6Loopback) Or hostAddress.IsIPv6LinkLocal)
+                Return Not (hostAddress.ToString() = IPAddress.Loopback.ToString() Or hostAddress.Equals(IPAddress.IPv6Loopback) Or hostAddress.IsIPv6LinkLocal)
             Catch ex As Exception
                 Return False
             End Try

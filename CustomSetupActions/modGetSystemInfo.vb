@@ -51,9 +51,9 @@ Module modGetSystemInfo
                 End Using
             Else
                 ' Text is hashed as UTF-8 bytes. The same string always gives the same hash.
-                hData = BitConverter.ToString(oHasher.ComputeHash(Encoding.UTF8.GetBytes(sDataToHash.ToString))).Replace("-", "")
+                hData = BitConverter.ToString(oHasher.ComputeHash(Encoding.UTF8.GetBytes(sDataToHash))).Replace("-", "")
             End If
-            Return hData.ToString
+            Return hData
         Catch ex As Exception
             Return ex.ToString
         End Try
@@ -65,7 +65,7 @@ Module modGetSystemInfo
             Try
                 ' Opening with an exclusive read/write share fails if another process holds the
                 ' file. Any failure, including access denied, is reported as locked.
-                Dim Fn As Short = CShort(FreeFile())
+                Dim Fn As Integer = FreeFile()
                 FileOpen(Fn, sFileName, OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.LockReadWrite)
                 FileClose(Fn)
                 Return False
@@ -158,7 +158,6 @@ Module modGetSystemInfo
     Friend Function getFirstCPUID() As String
         On Error Resume Next
         Dim strCPUID As String = String.Empty
-        Dim selQuery As String = String.Empty
         Dim managClass As New ManagementClass("Win32_Processor")
         Dim managColl As ManagementObjectCollection = managClass.GetInstances
         ' Only the first processor is read. With no instances, the result is Nothing.
@@ -167,7 +166,7 @@ Module modGetSystemInfo
                 strCPUID = obj("ProcessorId").ToString
             End If
             obj.Dispose()
-            Return strCPUID.ToString
+            Return strCPUID
         Next
     End Function
     Friend Function getCPUtype() As String
@@ -181,7 +180,7 @@ Module modGetSystemInfo
                 strCPUtype = obj("Architecture").ToString
             End If
             obj.Dispose()
-            Return strCPUtype.ToString
+            Return strCPUtype
         Next
     End Function
     Friend Function getFirstMACaddress() As String
@@ -218,22 +217,21 @@ Module modGetSystemInfo
         For Each obj As ManagementObject In managClass.GetInstances()
             ' Only the first disk enumerated is read. A GPT disk has no Signature, so its
             ' SerialNumber is taken instead.
-            Return CStr(If(obj("Signature"), obj("SerialNumber")).ToString)
+            Return If(obj("Signature"), obj("SerialNumber")).ToString
         Next
     End Function
     Friend Function getHardDriveModel() As String
         On Error Resume Next
-        Dim strHDModel As String
         Dim managClass As New ManagementClass("Win32_DiskDrive")
         For Each obj As ManagementObject In managClass.GetInstances()
-            Return CStr(obj("Model").ToString)
+            Return obj("Model").ToString
         Next
     End Function
     Friend Function getVolumeSerial(strVolume As String) As String
         Try
             ' strVolume must be a drive such as "C:", giving the key
             ' Win32_LogicalDisk.DeviceID="C:".
-            Return CStr(New ManagementObject("Win32_LogicalDisk.DeviceID=""" + strVolume + """").Properties("Volumeserialnumber").Value.ToString)
+            Return New ManagementObject("Win32_LogicalDisk.DeviceID=""" + strVolume + """").Properties("Volumeserialnumber").Value.ToString
         Catch ex As Exception
             Return "NOVOLUMESERIAL"
         End Try
@@ -245,7 +243,7 @@ Module modGetSystemInfo
             For Each obj As ManagementObject In managClass.GetInstances()
                 ' With several instances the last one wins. An error returns whatever was read so
                 ' far.
-                strWinProId = CStr(obj("SerialNumber").ToString)
+                strWinProId = obj("SerialNumber").ToString
             Next
         Catch ex As Exception
             Return strWinProId

@@ -12,8 +12,7 @@ Module modWebRequest
             If strProxyServer <> Nothing Then
                 'Add Proxy Support
                 Dim webProxy As New WebProxy
-                Dim jstrProxyServ As String = strProxyServer
-                webProxy.Address = New Uri(jstrProxyServ)
+                webProxy.Address = New Uri(strProxyServer)
                 ' Credentials are set only when both user name and password are non-empty.
                 If strProxyUserName <> Nothing And strProxyPassword <> Nothing Then
                     'Add Proxy Credentials
@@ -40,7 +39,6 @@ Module modWebRequest
             Dim respStream As Stream = resp.GetResponseStream
             If blnModeBinary = True Then
                 Dim binReader As BinaryReader = New BinaryReader(respStream)
-                Dim binBuffer() As Byte = New Byte() {}
                 ' Binary mode needs a Content-Length header. Without one, ContentLength is -1 and
                 ' the read fails into the general error. The bytes are returned as Base64.
                 getWebRequest = Convert.ToBase64String(binReader.ReadBytes(CInt(resp.ContentLength)))
@@ -76,8 +74,7 @@ Module modWebRequest
             If blnUseProxyServer = True Then
                 'Add Proxy Support
                 Dim webProxy As New WebProxy
-                Dim jstrProxyServ As String = strProxyServer
-                webProxy.Address = New Uri(jstrProxyServ)
+                webProxy.Address = New Uri(strProxyServer)
                 If strProxyUserName <> Nothing And strProxyPassword <> Nothing Then
                     'Add Proxy Credentials
                     webProxy.Credentials = New NetworkCredential(strProxyUserName, strProxyPassword)
