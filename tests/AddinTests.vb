@@ -2,7 +2,7 @@ Imports Microsoft.Win32
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports xCELLhash.modGetSystemInfo
 
-''' <summary>The add-in, connected to the Excel stand-in after an install (jobs 1 to 6).</summary>
+''' <summary>The add-in, connected to the Excel stand-in after an install.</summary>
 Public Class AddinTests
     Private ReadOnly app As New Excel.Application
 

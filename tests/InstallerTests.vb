@@ -1,7 +1,7 @@
 Imports Microsoft.Win32
 Imports CustomSetupActions
 
-''' <summary>The installer's custom actions, run by the Windows Installer stand-in (jobs 8 to 12).</summary>
+''' <summary>The installer's custom actions, run by the Windows Installer stand-in.</summary>
 Public Class InstallerTests
 
     Public Sub New()
@@ -83,7 +83,7 @@ Public Class InstallerTests
     End Sub
 End Class
 
-''' <summary>The web registration, through the registration server stand-in as the proxy (job 10).</summary>
+''' <summary>The web registration, through the registration server stand-in as the proxy.</summary>
 Public Class RegistrationTests
     Private ReadOnly port As Integer = New Uri(Environment.GetEnvironmentVariable("http_proxy")).Port
     Private ReadOnly mid As String
